@@ -97,11 +97,11 @@ Public Class Funciones
                 Case VariantType.Integer, VariantType.Long
                     Return Format(VbValue)
                 Case VariantType.Date
-                    If VbValue = 0 Then
+                    If CDate(VbValue).ToOADate = 0 Then
                         Return ""
                     Else
                         ' The escaped slashes are literal, not the culture's date separator.
-                        Return Format(VbValue, "dd\/mm\/yyyy")
+                        Return Format(VbValue, "dd\/MM\/yyyy")
                     End If
                 Case VariantType.Boolean
                     ' Booleans are stored as "S" or "N", and Sql2Vb reads "S" back as True.
@@ -124,12 +124,12 @@ Public Class Funciones
         Try
             Select Case VbType
                 Case VariantType.String
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = ""
                     End If
                     Return SqlValue
                 Case VariantType.Double
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = 0
                     End If
                     If VarType(SqlValue) = VariantType.Decimal Then
@@ -139,7 +139,7 @@ Public Class Funciones
                     End If
                     Return Val(SqlValue)
                 Case VariantType.Integer, VariantType.Long
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = 0
                     End If
                     If VarType(SqlValue) = VariantType.Decimal Then
@@ -148,7 +148,7 @@ Public Class Funciones
                     ' CLng rounds half to even, so 2.5 becomes 2 and 3.5 becomes 4.
                     Return CLng(Val(SqlValue))
                 Case VariantType.Date
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = "01-01-1900"
                     End If
 
@@ -159,14 +159,14 @@ Public Class Funciones
                     End If
                     Return SqlValue
                 Case VariantType.Boolean
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = ""
                     End If
 
                     ' Only an exact "S" is True, and DBNull counts as False.
                     Return SqlValue = "S"
                 Case Else
-                    If VarType(SqlValue) = VariantType.DBNull Then
+                    If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = ""
                     End If
                     Return SqlValue
@@ -513,8 +513,8 @@ Public Class Funciones
                     ' last '&' of the cut comes after its last ';', the piece is cut at ISect1
                     ' instead.
                     StrCad = Left(ARREGLO1(ITam), Largo - ICont1)
-                    StrCad = Replace(StrCad, "&amp;", "&")
-                    StrCad = Replace(StrCad, "&AMP;", "&")
+                    StrCad = StrCad.Replace("&amp;", "&")
+                    StrCad = StrCad.Replace("&AMP;", "&")
                     ISect1 = StrCad.LastIndexOf("&")
                     ISect2 = StrCad.LastIndexOf(";")
                     If ISect1 > ISect2 Then

@@ -185,8 +185,8 @@ Public Class LanreVan
                 ' "1234,5" becomes 1234.5 and is written as "1234.5". Text that still fails to
                 ' parse is written as it stands after the swap.
                 strmonto = Dr("montoPago").ToString.Replace(",", ".")
-                If Double.TryParse(strmonto, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, mMonto) Then
-                    strmonto = mMonto.ToString("G", Globalization.CultureInfo.InvariantCulture)
+                If Double.TryParse(strmonto, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, mMonto) Then
+                    strmonto = mMonto.ToString("G", System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 ' These paths must already exist in the incoming XML. SelectSingleNode returns
