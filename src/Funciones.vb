@@ -294,6 +294,7 @@ Public Class Funciones
             ' to every sender.
             SmtpMail.SmtpServer = TSMTP
             SmtpMail.Send(UnMailMessage)
+            Return True
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
@@ -363,7 +364,7 @@ Public Class Funciones
     End Function
 
     Public Shared Function FormatoFecha(ByVal dFecha As DateTime) As String
-
+        Return FormatoFecha(dFecha.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture))
     End Function
 #End Region
 

@@ -52,8 +52,9 @@ Public Class FuncionesTests
     End Sub
 
     <Fact>
-    Public Sub FormatoFechaDeTexto()
+    Public Sub FormatoFecha()
         Assert.Equal("16/12/2026", Funciones.FormatoFecha("2026-12-16"))
+        Assert.Equal("16/12/2026", Funciones.FormatoFecha(#12/16/2026 11:59:00 PM#))
         Assert.ThrowsAny(Of Exception)(Function() Funciones.FormatoFecha("2026-12"))
     End Sub
 
