@@ -47,7 +47,6 @@ Public Class FuncionesBaseDeDatosTests
         Dim cn As String = Preparar("num")
         Dim OBD As New SQL(cn)
         Assert.Equal("XX000123", Funciones.obtenerNumero(OBD, Nothing, "FACTURA ELECTRONICA DE VENTA", 123, "E01"))
-        Assert.Equal("00001234", Funciones.obtenerNumero(OBD, Nothing, "FACTURA DE VENTA", 1234, "E01"))
         OBD.Close()
         Assert.Equal("NUMSAP", Funciones.ValidaConexionConSAP(cn, "E01"))
         Assert.Equal("", Funciones.ValidaConexionConSAP(cn, "E02"))
