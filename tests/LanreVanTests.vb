@@ -6,19 +6,18 @@ Public Class LanreVanTests
 
     Private Const Venta As String = "FACTURA ELECTRONICA DE VENTA"
 
-    Private Shared Function Documento(ByVal empresa As String) As String
-        Return "INSERT INTO documento (empresa, tipodocto, correlativo, glosa, comentario1, comentario2, DPfechavto, PRemolque, montoPago, CodPago, Dfechavto, Telefono, impresora) " &
-               "VALUES ('" & empresa & "', '" & Venta & "', 1001, 'Glosa del documento', 'Primer ', 'comentario', '2027-01-15', 'RM-1234', '1234,5', 'Credito 30 dias', '2027-02-14', '+56 2 2345 6789', 'EPSON-01')"
-    End Function
+    Private Shared Sub Linea(ByVal db As String, ByVal empresa As String, ByVal n As Integer, ByVal precio As Double, ByVal subtotal As Double, Optional ByVal producto As String = "P")
+        Servidor.Valor(db, "INSERT INTO documentod VALUES (@p0, 'FACTURA ELECTRONICA DE VENTA', 1001, @p1, @p2, @p3, @p4, @p5, @p4)", empresa, n, "LOTE-" & n, precio, subtotal, producto)
+    End Sub
 
-    Private Shared Function Linea(ByVal empresa As String, ByVal n As Integer, ByVal precio As String, ByVal subtotal As String, ByVal producto As String) As String
-        Return "INSERT INTO documentod VALUES ('" & empresa & "', '" & Venta & "', 1001, " & n & ", 'LOTE-" & n & "', " & precio & ", " & subtotal & ", '" & producto & "', " & subtotal & ")"
-    End Function
-
-    ''' <summary>The plug-in as the host creates it, on a database of its own with the schema and the given rows.</summary>
-    Private Shared Function Servicio(ByVal db As String, ByVal empresa As String, ByVal tipoDte As Long, ByVal ParamArray datos As String()) As Global.LanreVan.LanreVan
+    ''' <summary>The plug-in as the host creates it, on a database of its own with the schema and, unless told
+    ''' otherwise, the company's document 1001.</summary>
+    Private Shared Function Servicio(ByVal db As String, ByVal empresa As String, ByVal tipoDte As Long, Optional ByVal conDocumento As Boolean = True) As Global.LanreVan.LanreVan
         Servidor.Cargar(db, "src/LanreVan.sql")
-        Servidor.Cargar(db, datos)
+        If conDocumento Then
+            Servidor.Valor(db, "INSERT INTO documento (empresa, tipodocto, correlativo, glosa, comentario1, comentario2, DPfechavto, PRemolque, montoPago, CodPago, Dfechavto, Telefono, impresora) " &
+                           "VALUES (@p0, 'FACTURA ELECTRONICA DE VENTA', 1001, 'Glosa del documento', 'Primer ', 'comentario', '2027-01-15', 'RM-1234', '1234,5', 'Credito 30 dias', '2027-02-14', '+56 2 2345 6789', 'EPSON-01')", empresa)
+        End If
         Dim s As ILanreVan.IServicesPE = New Global.LanreVan.LanreVan()
         s.StringSqlConnection = Servidor.Conexion(db)
         s.TEmpresa = empresa
@@ -44,7 +43,8 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub CompletaFacturaConPagoYAdicionales()
-        Dim s As ILanreVan.IServicesPE = Servicio("lv33", "E01", 33, Documento("E01"), Linea("E01", 1, "1000", "2000", "P1"))
+        Dim s As ILanreVan.IServicesPE = Servicio("lv33", "E01", 33)
+        Linea("lv33", "E01", 1, 1000, 2000)
         Dim doc As XmlDocument = Dte("Documento", "2000")
         Assert.True(s.CompletarXmlPE(doc))
         Const Pagos As String = "/DTE/Documento/Encabezado/IdDoc/MntPagos/"
@@ -62,7 +62,8 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub CompletaExportacionConLote()
-        Dim s = Servicio("lv110", "E11", 110, Documento("E11"), Linea("E11", 1, "1000", "2000", "P1"))
+        Dim s = Servicio("lv110", "E11", 110)
+        Linea("lv110", "E11", 1, 1000, 2000)
         Dim doc As XmlDocument = Dte("Exportaciones", "2000")
         Assert.True(s.CompletarXmlPE(doc))
         Assert.Equal("", Texto(doc, "/DTE/Exportaciones/Encabezado/IdDoc/MntPagos/MntPago"))
@@ -75,7 +76,9 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub AgregaLoteParaE11()
-        Dim s = Servicio("lvE11", "E11", 33, Documento("E11"), Linea("E11", 1, "1000", "2000", "P1"), Linea("E11", 2, "500", "500", "P2"))
+        Dim s = Servicio("lvE11", "E11", 33)
+        Linea("lvE11", "E11", 1, 1000, 2000)
+        Linea("lvE11", "E11", 2, 500, 500)
         Dim doc As XmlDocument = Dte("Documento", "2000", "500")
         Assert.True(s.CompletarXmlPE(doc))
         Dim nombres = doc.SelectNodes("/DTE/Documento/Detalle/NmbItem").Cast(Of XmlNode).Select(Function(n) n.InnerText)
@@ -85,10 +88,12 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub BoletaConPreciosEImpuestosAdicionales()
-        Dim s = Servicio("lv39", "E01", 39, Documento("E01"),
-                         Linea("E01", 1, "1190.4", "2380.8", "CERVEZA"), Linea("E01", 2, "2000", "2000", "PISCO"), Linea("E01", 3, "800", "800", "PAN"),
-                         "INSERT INTO producto VALUES ('E01', 'CERVEZA', 1, 0); INSERT INTO producto VALUES ('E01', 'PISCO', 0, 1); INSERT INTO producto VALUES ('E01', 'PAN', 2, 0)",
-                         "INSERT INTO tipodocumentoformula VALUES ('E01', '" & Venta & "', 'ILA15', 20.5)")
+        Dim s = Servicio("lv39", "E01", 39)
+        Linea("lv39", "E01", 1, 1190.4, 2380.8, "CERVEZA")
+        Linea("lv39", "E01", 2, 2000, 2000, "PISCO")
+        Linea("lv39", "E01", 3, 800, 800, "PAN")
+        Servidor.Cargar("lv39", "INSERT INTO producto VALUES ('E01', 'CERVEZA', 1, 0); INSERT INTO producto VALUES ('E01', 'PISCO', 0, 1); INSERT INTO producto VALUES ('E01', 'PAN', 2, 0)",
+                        "INSERT INTO tipodocumentoformula VALUES ('E01', 'FACTURA ELECTRONICA DE VENTA', 'ILA15', 20.5)")
         Dim doc As XmlDocument = Dte("Documento", "0", "0", "0")
         Assert.True(s.CompletarXmlPE(doc))
         Dim lineas = doc.SelectNodes("/DTE/Documento/Detalle")
@@ -104,8 +109,8 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub UneLineasCuandoHayCambioDeComentario()
-        Dim s = Servicio("lvcc", "E01", 33, Documento("E01"),
-                         "INSERT INTO gen_tabcod (empresa, tipo, codigo, descripcion) VALUES ('E01', 'cambio_comentario', '1', '" & Venta & "')")
+        Dim s = Servicio("lvcc", "E01", 33)
+        Servidor.Cargar("lvcc", "INSERT INTO gen_tabcod (empresa, tipo, codigo, descripcion) VALUES ('E01', 'cambio_comentario', '1', 'FACTURA ELECTRONICA DE VENTA')")
         Dim doc As XmlDocument = Dte("Documento", "1000", "2500", "500")
         Assert.True(s.CompletarXmlPE(doc))
         Dim lineas = doc.SelectNodes("/DTE/Documento/Detalle")
@@ -119,7 +124,7 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub DevuelveFalsoSiFaltaUnNodo()
-        Dim s = Servicio("lvmal", "E01", 33, Documento("E01"))
+        Dim s = Servicio("lvmal", "E01", 33)
         Dim doc As XmlDocument = Dte("Documento", "1000")
         doc.SelectSingleNode("/DTE/Documento/Encabezado/IdDoc").RemoveChild(doc.SelectSingleNode("//MntPagos"))
         Assert.False(s.CompletarXmlPE(doc))
@@ -127,7 +132,8 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub LeeLaConfiguracionDeLaEmpresa()
-        Dim s = Servicio("lvcfg", "E01", 33, "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto) VALUES ('E01', 'CONFIG.FE', 'FE_AgrDetalle', 's'); " &
+        Dim s = Servicio("lvcfg", "E01", 33, False)
+        Servidor.Cargar("lvcfg", "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto) VALUES ('E01', 'CONFIG.FE', 'FE_AgrDetalle', 's'); " &
                          "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto) VALUES ('E01', 'CONFIG.FE', 'FE_NoAgrSerieLote', 'N'); " &
                          "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto) VALUES ('E01', 'config.fe', 'FE.EMISORFE', 'Acepta'); " &
                          "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto) VALUES ('E01', 'config.fe', 'FE.EMISORFEBOLETA', 'S'); " &
@@ -141,7 +147,7 @@ Public Class LanreVanTests
 
     <Fact>
     Public Sub LetValueRefEscribeElValorDeLaConsulta()
-        Dim s = Servicio("lvref", "E01", 33, Documento("E01"))
+        Dim s = Servicio("lvref", "E01", 33)
         Dim doc As XmlDocument = Dte("Documento", "1000")
         s.LetValueRef(doc, Nothing, "select glosa from documento where empresa=@empresa and tipodocto=@tipo and correlativo=@Corr", "/DTE/Documento/Detalle/DscItem")
         Assert.Equal("Glosa del documento", Texto(doc, "/DTE/Documento/Detalle/DscItem"))

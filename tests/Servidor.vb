@@ -59,10 +59,14 @@ Public Class Servidor
         End Using
     End Sub
 
-    Public Shared Function Valor(ByVal db As String, ByVal consulta As String) As Object
+    ''' <summary>Runs one statement, its values bound as @p0, @p1...; returns the first column of its first row.</summary>
+    Public Shared Function Valor(ByVal db As String, ByVal consulta As String, ByVal ParamArray valores As Object()) As Object
         Using cn As New SqlConnection(Conexion(db))
             cn.Open()
             Using cmd As New SqlCommand(consulta, cn)
+                For i As Integer = 0 To valores.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, If(valores(i), DBNull.Value))
+                Next
                 Return cmd.ExecuteScalar()
             End Using
         End Using
