@@ -16,7 +16,7 @@ End Class
 Public Class Session
     Private Shared ReadOnly Procedures As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly TokenRx As New Regex(
-        "N?'(?:[^']|'')*'|--[^\r\n]*|/\*[\s\S]*?\*/|\[[^\]]*\]|""[^""]*""|@@?\w+|\d+(?:\.\d+)?(?:[eE][-+]?\d+)?|\w+|<>|<=|>=|!=|\|\||\S")
+        "'(?:[^']|'')*'|--[^\r\n]*|/\*[\s\S]*?\*/|\[[^\]]*\]|""[^""]*""|@@?\w+|\d+(?:\.\d+)?(?:[eE][-+]?\d+)?|\w+|<>|<=|>=|!=|\|\||\S")
     Private Shared ReadOnly TextTypes As New HashSet(Of String)({"char", "varchar", "nchar", "nvarchar", "text", "ntext"}, StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly NotOperands As New HashSet(Of String)({"select", "where", "and", "or", "not", "on", "then", "else", "when", "case", "by", "set", "in", "is", "like", "return", "as"}, StringComparer.OrdinalIgnoreCase)
 
@@ -224,7 +224,7 @@ Public Class Session
     End Function
 
     Private Shared Function Tokenize(ByVal sql As String) As List(Of String)
-        Return TokenRx.Matches(sql).Cast(Of Match)().Select(Function(m) If(m.Value.StartsWith("N'"), m.Value.Substring(1), m.Value)).Where(Function(s) Not s.StartsWith("--") AndAlso Not s.StartsWith("/*")).ToList()
+        Return TokenRx.Matches(sql).Cast(Of Match)().Select(Function(m) m.Value).Where(Function(s) Not s.StartsWith("--") AndAlso Not s.StartsWith("/*")).ToList()
     End Function
 
     Private Shared Function SplitOn(ByVal toks As List(Of String), ByVal sep As String) As List(Of List(Of String))
