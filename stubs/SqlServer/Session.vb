@@ -148,7 +148,7 @@ Public Class Session
             End If
             If Word(t(i), "left") AndAlso i + 1 < t.Count AndAlso t(i + 1) = "(" Then t(i) = "tsql_left"
             If isCreateTable AndAlso TextTypes.Contains(t(i)) Then
-                Dim after As Integer = If(i + 1 < t.Count AndAlso t(i + 1) = "(", Closing(t, i + 1), i)
+                Dim after As Integer = If(i + 1 < t.Count AndAlso t(i + 1) = "(", Matching(t, i + 1, 1), i)
                 t.InsertRange(after + 1, {"COLLATE", "NOCASE"})
             End If
             i += 1
@@ -172,7 +172,7 @@ Public Class Session
     Private Function OperandStart(ByVal t As List(Of String), ByVal j As Integer) As Integer
         Do
             If t(j) = ")" Then
-                j = Opening(t, j)
+                j = Matching(t, j, -1)
                 If j > 0 AndAlso IsName(t(j - 1)) Then j -= 1
             Else
                 While j >= 2 AndAlso t(j - 1) = "."
@@ -191,9 +191,9 @@ Public Class Session
         Do
             If t(k) = "-" OrElse t(k) = "+" Then k += 1
             If t(k) = "(" Then
-                k = Closing(t, k)
+                k = Matching(t, k, 1)
             ElseIf k + 1 < t.Count AndAlso t(k + 1) = "(" AndAlso IsName(t(k)) Then
-                k = Closing(t, k + 1)
+                k = Matching(t, k + 1, 1)
             Else
                 While k + 2 < t.Count AndAlso t(k + 1) = "."
                     k += 2
@@ -238,23 +238,14 @@ Public Class Session
         Return parts
     End Function
 
-    Private Shared Function Closing(ByVal t As List(Of String), ByVal k As Integer) As Integer
+    ''' <summary>The index of the parenthesis that matches the one at k, looking forward (direction 1) or back (direction -1).</summary>
+    Private Shared Function Matching(ByVal t As List(Of String), ByVal k As Integer, ByVal direction As Integer) As Integer
         Dim depth As Integer = 0
         Do
-            If t(k) = "(" Then depth += 1
-            If t(k) = ")" Then depth -= 1
+            If t(k) = "(" Then depth += direction
+            If t(k) = ")" Then depth -= direction
             If depth = 0 Then Return k
-            k += 1
-        Loop
-    End Function
-
-    Private Shared Function Opening(ByVal t As List(Of String), ByVal k As Integer) As Integer
-        Dim depth As Integer = 0
-        Do
-            If t(k) = ")" Then depth += 1
-            If t(k) = "(" Then depth -= 1
-            If depth = 0 Then Return k
-            k -= 1
+            k += direction
         Loop
     End Function
 
