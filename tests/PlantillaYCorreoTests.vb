@@ -1,6 +1,5 @@
 Imports System.Diagnostics
 Imports System.IO
-Imports System.Net.Sockets
 Imports System.Xml
 Imports Xunit
 
@@ -48,15 +47,7 @@ Public Class PlantillaYCorreoTests
         Dim buzon As String = Path.Combine(carpeta, "buzon")
         Dim smtp As Process = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox """ & buzon & """") With {.UseShellExecute = False})
         Try
-            For intento As Integer = 1 To 100
-                Try
-                    Using cliente As New TcpClient("127.0.0.1", 25)
-                    End Using
-                    Exit For
-                Catch ex As SocketException
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
+            Servidor.Esperar(25, "The SMTP server")
             Assert.True(Funciones.SendEmail("cliente@example.com", "facturas@example.com", "Adjuntamos su factura.", "Factura 1001", xml, pdf, "XML - PDF", "127.0.0.1", "", ""))
             Assert.True(Funciones.SendEmail("cliente@example.com", "facturas@example.com", "Adjuntamos su factura.", "Factura PDF 1001", xml, pdf, "PDF", "127.0.0.1", "", ""))
         Finally

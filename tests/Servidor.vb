@@ -26,16 +26,21 @@ Public Class Servidor
         Dim config As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
         Dim dll As String = Path.Combine(Raiz, "stubs", "SqlServer", "bin", config, "net10.0", "SqlServer.dll")
         Proceso = Process.Start(New ProcessStartInfo("dotnet", """" & dll & """ " & Puerto & " """ & Carpeta & """") With {.UseShellExecute = False})
+        Esperar(Puerto, "The SQL Server stand-in")
+    End Sub
+
+    ''' <summary>Waits up to ten seconds for a server to accept connections on 127.0.0.1.</summary>
+    Public Shared Sub Esperar(ByVal puertoServidor As Integer, ByVal nombre As String)
         For intento As Integer = 1 To 100
             Try
-                Using cliente As New TcpClient("127.0.0.1", Puerto)
+                Using cliente As New TcpClient("127.0.0.1", puertoServidor)
                 End Using
                 Return
             Catch ex As SocketException
                 Threading.Thread.Sleep(100)
             End Try
         Next
-        Throw New Exception("The SQL Server stand-in did not start.")
+        Throw New Exception(nombre & " did not start.")
     End Sub
 
     Public Shared Function Conexion(ByVal db As String) As String
