@@ -230,6 +230,7 @@ Public Class Funciones
             Return numero
 
         Catch ex As Exception
+            If Not IsNothing(ors) Then ors.Close()
             MessageBox.Show(ex.Message)
         End Try
 
@@ -511,15 +512,15 @@ Public Class Funciones
                         StrCad = ARREGLO1(ITam)
                     End If
                     ' The piece is cut to the room left. After &amp; is turned back into &, if the
-                    ' last '&' of the cut comes after its last ';', the piece is cut at ISect1
-                    ' instead.
+                    ' last '&' of the cut comes after its last ';', the cut text is kept up to that
+                    ' '&' and escaped again, so no escape is split.
                     StrCad = Left(ARREGLO1(ITam), Largo - ICont1)
                     StrCad = StrCad.Replace("&amp;", "&")
                     StrCad = StrCad.Replace("&AMP;", "&")
                     ISect1 = StrCad.LastIndexOf("&")
                     ISect2 = StrCad.LastIndexOf(";")
                     If ISect1 > ISect2 Then
-                        Str = Str & Left(ARREGLO1(ITam), ISect1)
+                        Str = Str & Left(StrCad, ISect1).Replace("&", "&amp;")
                     Else
                         Str = Str & StrCad
                     End If
@@ -562,7 +563,7 @@ Public Class Funciones
         Do While NewDtr.Read()
             If Sql2Vb(NewDtr(0), VariantType.String) = "BD_SAPB1" Then
                 BaseSAPB1 = UCase(Sql2Vb(NewDtr(1), VariantType.String))
-                Return BaseSAPB1
+                Exit Do
             End If
         Loop
 
@@ -588,8 +589,8 @@ Public Class Funciones
 
         Dim OSQL As New SQL
         ' The table is reset before the query, so earlier entries never survive a reload. With no
-        ' rows it keeps one empty column and is not Nothing.
-        ReDim _ARRECaractEspeciales(2, 0)
+        ' rows it has no columns and is not Nothing.
+        ReDim _ARRECaractEspeciales(2, -1)
 
         SQL.Remove(0, SQL.Length)
         OSQL.Open(strconeccion)
@@ -606,6 +607,8 @@ Public Class Funciones
 
         ors = OSQL.ExecuteSql()
         If Not ors.Read() Then
+            ors.Close()
+            OSQL.Close()
             Exit Sub
         End If
         BCiclocargas = True
@@ -1314,6 +1317,7 @@ Public Class Funciones
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
+        OSQL0.Close()
 
     End Sub
 
@@ -1421,7 +1425,8 @@ Public Class Funciones
             End If
 
         Loop
-
+        ors.Close()
+        OSQL.Close()
 
         Return Sal
 
@@ -1775,10 +1780,10 @@ Public Class Funciones
 
             'VENTAS
             Select Case xTipodocto
-                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA"
+                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA"
                     xAnulado = "Y"
                     xtabla_enc = "Oinv"
-                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "BOLETA DE VENTA"
+                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
                     xAnulado = "N"
                     xtabla_enc = "Oinv"
                 Case "N.C. ELECTRONICA DE VENTA"
@@ -1789,10 +1794,10 @@ Public Class Funciones
                     xtabla_enc = "ORIN"
 
                     'COMPRAS
-                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA"
+                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA"
                     xAnulado = "Y"
                     xtabla_enc = "OPCH"
-                Case "FACTURA DE COMPRA", "N.D. DE COMPRA"
+                Case "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA DE COMPRA"
                     xAnulado = "N"
                     xtabla_enc = "OPCH"
                 Case "N.C. ELECTRONICA DE COMPRA"
@@ -1802,6 +1807,13 @@ Public Class Funciones
                     xAnulado = "N"
                     xtabla_enc = "ORPC"
 
+                    'GUIA DE DESPACHO
+                Case "GUIA DE DESPACHO ELECTRONICA DE VENTA"
+                    xAnulado = "Y"
+                    xtabla_enc = "ODLN"
+                Case "GUIA DE DESPACHO DE VENTA"
+                    xAnulado = "N"
+                    xtabla_enc = "ODLN"
             End Select
 
             For i = 1 To 20
@@ -1822,7 +1834,7 @@ Public Class Funciones
                 Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA"
                     xtabla_det = "inv1"
                     xtabla_imp = "inv4"
-                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "BOLETA DE VENTA"
+                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
                     xtabla_det = "inv1"
                     xtabla_imp = "inv4"
                 Case "N.C. ELECTRONICA DE VENTA"
@@ -1833,10 +1845,10 @@ Public Class Funciones
                     xtabla_imp = "RIN4"
 
                     'COMPRAS
-                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA"
+                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA"
                     xtabla_det = "PCH1"
                     xtabla_imp = "PCH4"
-                Case "FACTURA DE COMPRA", "N.D. DE COMPRA"
+                Case "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA DE COMPRA"
                     xtabla_det = "PCH1"
                     xtabla_imp = "PCH4"
                 Case "N.C. ELECTRONICA DE COMPRA"
@@ -1845,6 +1857,14 @@ Public Class Funciones
                 Case "N.C. DE COMPRA"
                     xtabla_det = "RPC1"
                     xtabla_imp = "RPC4"
+
+                    'GUIA DE DESPACHO
+                Case "GUIA DE DESPACHO ELECTRONICA DE VENTA"
+                    xtabla_det = "DLN1"
+                    xtabla_imp = "DLN4"
+                Case "GUIA DE DESPACHO DE VENTA"
+                    xtabla_det = "DLN1"
+                    xtabla_imp = "DLN4"
             End Select
             ' Unlike ActualizaDoctosSAP, the recalculation runs for every row, including rows just
             ' cleared.

@@ -108,7 +108,6 @@ Public Class LanreVan
     Public Function AgregarReferencia(ByRef xmldte As XmlDocument) As XmlDocument
 
         Dim i As Integer
-        Dim item As Integer = 1
         Dim strSQL As New System.Text.StringBuilder
         Dim mCantRefFlag As Double = 0
 
@@ -291,11 +290,11 @@ Public Class LanreVan
             End If
 
         End If
+        OBD.Close()
 
         'Precio unitario para el caso de boleta
         If ITipoDocto = 39 Then
-            ' The item counter advances once per database row read, not once per Detalle node. A
-            ' linea with no row keeps the next node on the same number.
+            ' Each Detalle node is matched to its documentod row by NroLinDet, as for the lot.
             For Each xn3 As Xml.XmlNode In xdetImpReten
 
                 sSql = "select round(Precio,0) Precio, round(subtotal,0) subtotal from documentod where empresa=@Empresa and " & _
@@ -304,7 +303,7 @@ Public Class LanreVan
                 Com.Parameters.AddWithValue("@Empresa", If(mTEmpresa, ""))
                 Com.Parameters.AddWithValue("@TipoDocto", If(mTTipodocto, ""))
                 Com.Parameters.AddWithValue("@Correlativo", If(mICorrelativo, ""))
-                Com.Parameters.AddWithValue("@Linea", CStr(item))
+                Com.Parameters.AddWithValue("@Linea", xn3.SelectSingleNode("NroLinDet").InnerText)
                 Dr = Com.ExecuteReader()
                 While Dr.Read
                     Dim prUni As Double = 0
@@ -323,7 +322,6 @@ Public Class LanreVan
                         xn3.SelectSingleNode("MontoItem").InnerText = total
 
                     End If
-                    item = item + 1
                 End While
                 Dr.Close()
             Next
@@ -524,9 +522,10 @@ Public Class LanreVan
                 End If
             End If
         Catch ex As Exception
-            ' Any failure in this block is only written to the console. The document continues
-            ' without whichever ImptoReten nodes were not yet appended.
+            ' Any failure in this block is written to the console and passed on, so CompletarXmlPE
+            ' returns False instead of issuing the document without its ImptoReten nodes.
             Console.WriteLine(String.Concat("Error al agregar nodo ImptoReten: ", ex.Message))
+            Throw
         End Try
         ' ============================================================
 
@@ -562,12 +561,11 @@ Public Class LanreVan
                 End If
 
             Next
-            ' RemoveAll clears the children and attributes of every later Detalle, but the emptied
-            ' elements themselves stay under Documento.
+            ' Every later Detalle is removed from Documento.
             i = 0
             For Each xn3 As Xml.XmlNode In xPp
                 If i > 0 Then
-                    xn3.RemoveAll()
+                    xn3.ParentNode.RemoveChild(xn3)
                 End If
                 i = i + 1
             Next
@@ -739,7 +737,7 @@ Public Class LanreVan
             End If
             If Not xElement Is Nothing Then
                 xElement.InnerText = Funciones.Sql2Vb(value, 8)
-                If xElement Is "" Then
+                If xElement.InnerText = "" Then
                     LetValueRef = True
                 Else
                     LetValueRef = False

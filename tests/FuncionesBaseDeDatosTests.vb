@@ -11,7 +11,7 @@ Public Class FuncionesBaseDeDatosTests
             "CREATE TABLE DOCUMENTO" & db & "SAP (empresa varchar(10), tipodocto varchar(60), correlativo int, numero int, u_flex_calimp varchar(1), ctacte varchar(20), " &
             "docSubtype varchar(2), periodolibro varchar(6), vigencia varchar(1), U_Flex_AnulaDocto varchar(1), " & encv & ")",
             "INSERT INTO tipodocumento VALUES ('E01', 'FACTURA ELECTRONICA DE VENTA', 2, 6, 'VENTAS', '033'); INSERT INTO tipodocumento VALUES ('E01', 'FACTURA DE VENTA', 0, 8, 'VENTAS', '030'); " &
-            "INSERT INTO tipodocumento VALUES ('E01', 'FACTURA DE COMPRA', 0, 8, 'COMPRAS', '030')",
+            "INSERT INTO tipodocumento VALUES ('E01', 'FACTURA DE COMPRA', 0, 8, 'COMPRAS', '030'); INSERT INTO tipodocumento VALUES ('E01', 'FACTURA RESERVA DE VENTA', 0, 8, 'VENTAS', '030')",
             "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto1, texto3, valor1) VALUES ('E01', 'facelec_libroventas', 'MONTO EXENTO', 'U_FLEX_ENCV01', 'EXE', 1); " &
             "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto1, texto3, valor1) VALUES ('E01', 'facelec_libroventas', 'MONTO IVA', 'U_FLEX_ENCV02', 'IVA', 2); " &
             "INSERT INTO gen_tabcod (empresa, tipo, codigo, texto1, texto3, valor1) VALUES ('E01', 'facelec_libroventas', 'MONTO AFECTO', 'U_FLEX_ENCV03', NULL, 3); " &
@@ -118,11 +118,14 @@ Public Class FuncionesBaseDeDatosTests
         Dim cn As String = Preparar("todo")
         Doc("todo", "FACTURA DE VENTA", 2001, 2001, "1", "202612", encv01:=999)
         Doc("todo", "FACTURA ELECTRONICA DE VENTA", 2002, 2002, "1", "202612", encv01:=999)
+        Doc("todo", "FACTURA RESERVA DE VENTA", 2003, 2003, "1", "202612", encv01:=999)
         Factura("todosap", 1, 2001, Nothing, 999)
         Factura("todosap", 2, 2002, "Y", 777)
+        Factura("todosap", 3, 2003, Nothing, 999)
         Funciones.ActualizaDoctosSAPTODO(cn, "E01", Funciones.ValidaConexionConSAP(cn, "E01"), "VENTA", "MENSUAL", "2026-12", "2026-12", False, Nothing)
         Assert.Equal("1 200 190 19 1000 1390 0", Libro("todo", 2001))
         Assert.Equal("- 777 0 0 0 0 777", Libro("todo", 2002))
+        Assert.Equal("1 200 190 19 1000 1390 0", Libro("todo", 2003))
     End Sub
 
 End Class

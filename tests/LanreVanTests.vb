@@ -114,12 +114,11 @@ Public Class LanreVanTests
         Dim doc As XmlDocument = Dte("Documento", "1000", "2500", "500")
         Assert.True(s.CompletarXmlPE(doc))
         Dim lineas = doc.SelectNodes("/DTE/Documento/Detalle")
-        Assert.Equal(3, lineas.Count)
+        Assert.Equal(1, lineas.Count)
         Assert.Equal("Primer comentario", lineas(0)("DscItem").InnerText)
         Assert.Equal("1", lineas(0)("QtyItem").InnerText)
         Assert.Equal("4000", lineas(0)("PrcItem").InnerText)
         Assert.Equal("4000", lineas(0)("MontoItem").InnerText)
-        Assert.False(lineas(1).HasChildNodes OrElse lineas(2).HasChildNodes)
     End Sub
 
     <Fact>
