@@ -109,7 +109,7 @@ Public Class LanreVan
 
         Dim i As Integer
         Dim strSQL As New System.Text.StringBuilder
-        Dim mCantRefFlag As Double = 0
+        Dim montoTotal As Double = 0
 
         Dim Dr As SqlClient.SqlDataReader
         Dim Com As SqlClient.SqlCommand
@@ -120,10 +120,10 @@ Public Class LanreVan
 
 
         ' Sin Agrupar Detalle
-        Dim xPp As XmlNodeList = xmldte.SelectNodes("/DTE/Documento/Detalle")
+        Dim xDetalles As XmlNodeList = xmldte.SelectNodes("/DTE/Documento/Detalle")
 
         'Exportaciones
-        Dim xPPExport As XmlNodeList = xmldte.SelectNodes("/DTE/Exportaciones/Detalle")
+        Dim xDetallesExport As XmlNodeList = xmldte.SelectNodes("/DTE/Exportaciones/Detalle")
 
         ' Detalle para el ImptoReten
         Dim xdetImpReten As XmlNodeList = xmldte.SelectNodes("/DTE/Documento/Detalle")
@@ -256,7 +256,7 @@ Public Class LanreVan
 
         If TEmpresa = "E11" Then
             If Not ((ITipoDocto = 110) Or (ITipoDocto = 111) Or (ITipoDocto = 112)) Then
-                For Each xn3 As Xml.XmlNode In xPp
+                For Each xDetalle As Xml.XmlNode In xDetalles
                     strSQL.Remove(0, strSQL.Length)
                     OBD.ClearParameter()
                     strSQL.Append("select coalesce(analisis1,'') Analisis1 from documentod where empresa=@Empresa and tipodocto=@TipoDocto and correlativo=@Correlativo and linea=@Linea ")
@@ -264,15 +264,15 @@ Public Class LanreVan
                     OBD.AddParameter("@Empresa", If(mTEmpresa, ""))
                     OBD.AddParameter("@TipoDocto", If(mTTipodocto, ""))
                     OBD.AddParameter("@Correlativo", If(mICorrelativo, ""))
-                    OBD.AddParameter("@Linea", xn3.SelectSingleNode("NroLinDet").InnerText)
+                    OBD.AddParameter("@Linea", xDetalle.SelectSingleNode("NroLinDet").InnerText)
                     Dr = OBD.ExecuteSql
                     If Dr.Read Then
-                        xn3.SelectSingleNode("NmbItem").InnerText = String.Concat(xn3.SelectSingleNode("NmbItem").InnerText, " - Lote: ", Dr(0).ToString)
+                        xDetalle.SelectSingleNode("NmbItem").InnerText = String.Concat(xDetalle.SelectSingleNode("NmbItem").InnerText, " - Lote: ", Dr(0).ToString)
                     End If
                     Dr.Close()
                 Next
             Else
-                For Each xn3 As Xml.XmlNode In xPPExport
+                For Each xDetalle As Xml.XmlNode In xDetallesExport
                     strSQL.Remove(0, strSQL.Length)
                     OBD.ClearParameter()
                     strSQL.Append("select coalesce(analisis1,'') Analisis1 from documentod where empresa=@Empresa and tipodocto=@TipoDocto and correlativo=@Correlativo and linea=@Linea ")
@@ -280,10 +280,10 @@ Public Class LanreVan
                     OBD.AddParameter("@Empresa", If(mTEmpresa, ""))
                     OBD.AddParameter("@TipoDocto", If(mTTipodocto, ""))
                     OBD.AddParameter("@Correlativo", If(mICorrelativo, ""))
-                    OBD.AddParameter("@Linea", xn3.SelectSingleNode("NroLinDet").InnerText)
+                    OBD.AddParameter("@Linea", xDetalle.SelectSingleNode("NroLinDet").InnerText)
                     Dr = OBD.ExecuteSql
                     If Dr.Read Then
-                        xn3.SelectSingleNode("NmbItem").InnerText = String.Concat(xn3.SelectSingleNode("NmbItem").InnerText, " - Lote: ", Dr(0).ToString)
+                        xDetalle.SelectSingleNode("NmbItem").InnerText = String.Concat(xDetalle.SelectSingleNode("NmbItem").InnerText, " - Lote: ", Dr(0).ToString)
                     End If
                     Dr.Close()
                 Next
@@ -295,7 +295,7 @@ Public Class LanreVan
         'Precio unitario para el caso de boleta
         If ITipoDocto = 39 Then
             ' Each Detalle node is matched to its documentod row by NroLinDet, as for the lot.
-            For Each xn3 As Xml.XmlNode In xdetImpReten
+            For Each xDetalle As Xml.XmlNode In xdetImpReten
 
                 sSql = "select round(Precio,0) Precio, round(subtotal,0) subtotal from documentod where empresa=@Empresa and " & _
                     "tipodocto=@TipoDocto and correlativo=@Correlativo and linea=@Linea"
@@ -303,7 +303,7 @@ Public Class LanreVan
                 Com.Parameters.AddWithValue("@Empresa", If(mTEmpresa, ""))
                 Com.Parameters.AddWithValue("@TipoDocto", If(mTTipodocto, ""))
                 Com.Parameters.AddWithValue("@Correlativo", If(mICorrelativo, ""))
-                Com.Parameters.AddWithValue("@Linea", xn3.SelectSingleNode("NroLinDet").InnerText)
+                Com.Parameters.AddWithValue("@Linea", xDetalle.SelectSingleNode("NroLinDet").InnerText)
                 Dr = Com.ExecuteReader()
                 While Dr.Read
                     Dim prUni As Double = 0
@@ -318,8 +318,8 @@ Public Class LanreVan
                     If prUni <> 0 Then
                         ' Both values arrive rounded to whole numbers from the query, so the
                         ' implicit conversion to text carries no decimal separator.
-                        xn3.SelectSingleNode("PrcItem").InnerText = prUni
-                        xn3.SelectSingleNode("MontoItem").InnerText = total
+                        xDetalle.SelectSingleNode("PrcItem").InnerText = prUni
+                        xDetalle.SelectSingleNode("MontoItem").InnerText = total
 
                     End If
                 End While
@@ -363,9 +363,9 @@ Public Class LanreVan
                     Dim totalFactor7 As Double = 0
                     Dim totalFactor9 As Double = 0
                     Dim porcentajeILA15 As Double = 0
-                    Dim porcentajeILA28 As Double = 0
+                    Dim porcentajeILA31 As Double = 0
                     Dim tieneCodigo15 As Boolean = False
-                    Dim tieneCodigo28 As Boolean = False
+                    Dim tieneCodigo31 As Boolean = False
 
                     ' Obtener todos los productos del documento
                     Dim sSqlProductos As String = "SELECT dd.Producto, dd.Total " & _
@@ -426,7 +426,7 @@ Public Class LanreVan
                                 Dim factor9 As Double = CDbl(Dr("Factor9"))
                                 If factor9 = 1 Then
                                     totalFactor9 += valorTotal
-                                    tieneCodigo28 = True
+                                    tieneCodigo31 = True
                                 End If
                             End If
                         End If
@@ -477,7 +477,7 @@ Public Class LanreVan
                     End If
 
                     ' Crear nodo ImptoReten ILA31
-                    If tieneCodigo28 AndAlso totalFactor9 > 0 Then
+                    If tieneCodigo31 AndAlso totalFactor9 > 0 Then
                         Dim sSqlPct2 As String = "SELECT Porcentaje FROM tipodocumentoformula " & _
                                                  "WHERE empresa=@Empresa " & _
                                                  "AND tipodocto=@TipoDocto " & _
@@ -487,16 +487,16 @@ Public Class LanreVan
                         Com.Parameters.AddWithValue("@TipoDocto", If(mTTipodocto, ""))
                         Dr = Com.ExecuteReader()
                         If Dr.Read AndAlso Not IsDBNull(Dr("Porcentaje")) Then
-                            porcentajeILA28 = CDbl(Dr("Porcentaje"))
+                            porcentajeILA31 = CDbl(Dr("Porcentaje"))
                         Else
                             ' A missing or null ILA31 percentage falls back to 31.5, so Factor9
                             ' lines always produce a node. A total of 2000 then gives 630.
-                            porcentajeILA28 = 31.5
+                            porcentajeILA31 = 31.5
                         End If
                         Dr.Close()
 
                         ' Solo crear el nodo si tenemos porcentaje válido
-                        If porcentajeILA28 > 0 Then
+                        If porcentajeILA31 > 0 Then
                             Dim nodoImptoReten2 As XmlElement = xmldte.CreateElement("ImptoReten")
 
                             Dim nodoTipoImp2 As XmlElement = xmldte.CreateElement("TipoImp")
@@ -504,11 +504,11 @@ Public Class LanreVan
                             nodoImptoReten2.AppendChild(nodoTipoImp2)
 
                             Dim nodoTasaImp2 As XmlElement = xmldte.CreateElement("TasaImp")
-                            nodoTasaImp2.InnerText = porcentajeILA28.ToString.Replace(",", ".")
+                            nodoTasaImp2.InnerText = porcentajeILA31.ToString.Replace(",", ".")
                             nodoImptoReten2.AppendChild(nodoTasaImp2)
 
                             ' Calcular MontoImp: Total * (Porcentaje / 100)
-                            Dim montoImp2 As Double = Math.Round(totalFactor9 * (porcentajeILA28 / 100), 0, MidpointRounding.AwayFromZero)
+                            Dim montoImp2 As Double = Math.Round(totalFactor9 * (porcentajeILA31 / 100), 0, MidpointRounding.AwayFromZero)
 
                             Dim nodoMontoImp2 As XmlElement = xmldte.CreateElement("MontoImp")
                             nodoMontoImp2.InnerText = CInt(montoImp2).ToString
@@ -534,38 +534,38 @@ Public Class LanreVan
         ' Lines are merged only when a cambio_comentario row matches the document type. Export
         ' lines are never merged because only /DTE/Documento/Detalle is read here.
         If GlosaRef = True Then
-            xPp = xmldte.SelectNodes("/DTE/Documento/Detalle")
+            xDetalles = xmldte.SelectNodes("/DTE/Documento/Detalle")
             Dim nodo As Xml.XmlNode = Nothing
-            For Each xn8 As Xml.XmlNode In xPp
+            For Each xDetalle As Xml.XmlNode In xDetalles
                 ' InnerText is converted to Double implicitly, so every Detalle needs a numeric
                 ' MontoItem. Lines of 1000, 2500 and 500 add up to 4000.
-                mCantRefFlag += xn8.SelectSingleNode("MontoItem").InnerText
-                nodo = xn8.Clone
+                montoTotal += xDetalle.SelectSingleNode("MontoItem").InnerText
+                nodo = xDetalle.Clone
             Next
 
             '=======Lleva datos al primer nodo y elimina los demas ====
-            Dim sw As Boolean = True
+            Dim esPrimera As Boolean = True
 
             ' Only the first Detalle is kept. It becomes a single line of quantity 1 whose price
             ' and amount both equal that sum, e.g. QtyItem 1, PrcItem 4000, MontoItem 4000.
             ' DscItem is replaced only when the comments are not empty.
-            For Each xn2 As Xml.XmlNode In xPp
-                If sw = True Then
+            For Each xDetalle As Xml.XmlNode In xDetalles
+                If esPrimera = True Then
                     If Texto <> "" Then
-                        xn2.SelectSingleNode("DscItem").InnerText = Texto
+                        xDetalle.SelectSingleNode("DscItem").InnerText = Texto
                     End If
-                    xn2.SelectSingleNode("QtyItem").InnerText = "1"
-                    xn2.SelectSingleNode("PrcItem").InnerText = mCantRefFlag
-                    xn2.SelectSingleNode("MontoItem").InnerText = mCantRefFlag
-                    sw = False
+                    xDetalle.SelectSingleNode("QtyItem").InnerText = "1"
+                    xDetalle.SelectSingleNode("PrcItem").InnerText = montoTotal
+                    xDetalle.SelectSingleNode("MontoItem").InnerText = montoTotal
+                    esPrimera = False
                 End If
 
             Next
             ' Every later Detalle is removed from Documento.
             i = 0
-            For Each xn3 As Xml.XmlNode In xPp
+            For Each xDetalle As Xml.XmlNode In xDetalles
                 If i > 0 Then
-                    xn3.ParentNode.RemoveChild(xn3)
+                    xDetalle.ParentNode.RemoveChild(xDetalle)
                 End If
                 i = i + 1
             Next
