@@ -125,9 +125,6 @@ Public Class LanreVan
         'Exportaciones
         Dim xDetallesExport As XmlNodeList = xmldte.SelectNodes("/DTE/Exportaciones/Detalle")
 
-        ' Detalle para el ImptoReten
-        Dim xdetImpReten As XmlNodeList = xmldte.SelectNodes("/DTE/Documento/Detalle")
-
         Dim sSql As String = ""
         Dim GlosaRef As Boolean = False
         Dim Texto As String = ""
@@ -295,7 +292,7 @@ Public Class LanreVan
         'Precio unitario para el caso de boleta
         If ITipoDocto = 39 Then
             ' Each Detalle node is matched to its documentod row by NroLinDet, as for the lot.
-            For Each xDetalle As Xml.XmlNode In xdetImpReten
+            For Each xDetalle As Xml.XmlNode In xDetalles
 
                 sSql = "select round(Precio,0) Precio, round(subtotal,0) subtotal from documentod where empresa=@Empresa and " & _
                     "tipodocto=@TipoDocto and correlativo=@Correlativo and linea=@Linea"
@@ -535,12 +532,10 @@ Public Class LanreVan
         ' lines are never merged because only /DTE/Documento/Detalle is read here.
         If GlosaRef = True Then
             xDetalles = xmldte.SelectNodes("/DTE/Documento/Detalle")
-            Dim nodo As Xml.XmlNode = Nothing
             For Each xDetalle As Xml.XmlNode In xDetalles
                 ' InnerText is converted to Double implicitly, so every Detalle needs a numeric
                 ' MontoItem. Lines of 1000, 2500 and 500 add up to 4000.
                 montoTotal += xDetalle.SelectSingleNode("MontoItem").InnerText
-                nodo = xDetalle.Clone
             Next
 
             '=======Lleva datos al primer nodo y elimina los demas ====
@@ -605,7 +600,7 @@ Public Class LanreVan
             OBD.tSql = "select texto from gen_tabcod where empresa=@Empresa and tipo='config.fe' and codigo='FE_AgrDetalle'"
             OBD.AddParameter("@Empresa", TEmpresa)
             Dr = OBD.ExecuteSql
-            Dim bReturn As Boolean = If(Dr.Read, If(Dr("texto").ToString.ToUpper = "S", True, False), False)
+            Dim bReturn As Boolean = If(Dr.Read, Dr("texto").ToString.ToUpper = "S", False)
             Dr.Close()
             OBD.Close()
             Return bReturn
@@ -625,7 +620,7 @@ Public Class LanreVan
             OBD.tSql = "select texto from gen_tabcod where empresa=@Empresa and tipo='config.fe' and codigo='FE_NoAgrSerieLote'"
             OBD.AddParameter("@Empresa", TEmpresa)
             Dr = OBD.ExecuteSql
-            Dim bReturn As Boolean = If(Dr.Read, If(Dr("texto").ToString.ToUpper = "S", True, False), False)
+            Dim bReturn As Boolean = If(Dr.Read, Dr("texto").ToString.ToUpper = "S", False)
             Dr.Close()
             OBD.Close()
             Return bReturn
@@ -645,7 +640,7 @@ Public Class LanreVan
             OBD.tSql = "select texto from gen_tabcod where empresa=@Empresa and tipo='config.fe' and codigo='DTE_CambiaProdxDesc'"
             OBD.AddParameter("@Empresa", TEmpresa)
             Dr = OBD.ExecuteSql
-            Dim bReturn As Boolean = If(Dr.Read, If(Dr("texto").ToString.ToUpper = "S", True, False), False)
+            Dim bReturn As Boolean = If(Dr.Read, Dr("texto").ToString.ToUpper = "S", False)
             Dr.Close()
             OBD.Close()
             Return bReturn
@@ -667,7 +662,7 @@ Public Class LanreVan
             OBD.tSql = "SELECT texto FROM gen_tabcod WHERE empresa=@Empresa AND tipo='CONFIG.FE' AND codigo='FE.EMISORFE'"
             OBD.AddParameter("@Empresa", TEmpresa)
             Dr = OBD.ExecuteSql
-            Dim bReturn As Boolean = If(Dr.Read, If(Dr("texto").ToString.ToUpper = "ACEPTA", True, False), False)
+            Dim bReturn As Boolean = If(Dr.Read, Dr("texto").ToString.ToUpper = "ACEPTA", False)
             Dr.Close()
             OBD.Close()
             Return bReturn
@@ -685,7 +680,7 @@ Public Class LanreVan
             OBD.tSql = "SELECT texto FROM gen_tabcod WHERE empresa=@Empresa AND tipo='CONFIG.FE' AND codigo='FE.EMISORFEBOLETA'"
             OBD.AddParameter("@Empresa", TEmpresa)
             Dr = OBD.ExecuteSql
-            Dim bReturn As Boolean = If(Dr.Read, If(Dr("texto").ToString.ToUpper = "ACEPTA", True, False), False)
+            Dim bReturn As Boolean = If(Dr.Read, Dr("texto").ToString.ToUpper = "ACEPTA", False)
             Dr.Close()
             OBD.Close()
             Return bReturn
