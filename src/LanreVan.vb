@@ -709,7 +709,7 @@ Public Class LanreVan
                 OBD.AddParameter("@Corr", ICorrelativo)
                 Dr = OBD.ExecuteSql
                 If Dr.Read Then
-                    value = Funciones.Sql2Vb(Dr(0), 8)
+                    value = Funciones.Sql2Vb(Dr(0), VariantType.String)
                     Dr.Close()
                     If Trim(value) = "" Then
                         OBD.Close()
@@ -731,7 +731,7 @@ Public Class LanreVan
                 xElement = NodeERP.SelectSingleNode(Microsoft.VisualBasic.Right(KeyXml, Len(KeyXml) - 26))
             End If
             If Not xElement Is Nothing Then
-                xElement.InnerText = Funciones.Sql2Vb(value, 8)
+                xElement.InnerText = Funciones.Sql2Vb(value, VariantType.String)
                 If xElement.InnerText = "" Then
                     LetValueRef = True
                 Else

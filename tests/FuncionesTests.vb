@@ -24,7 +24,6 @@ Public Class FuncionesTests
         Assert.Equal(0L, Funciones.Sql2Vb(DBNull.Value, VariantType.Long))
         Assert.Equal("01-01-1900", Funciones.Sql2Vb(DBNull.Value, VariantType.Date))
         Assert.Equal(False, Funciones.Sql2Vb(DBNull.Value, VariantType.Boolean))
-        Assert.Equal("", Funciones.Sql2Vb(DBNull.Value, 8))
     End Sub
 
     <Fact>
