@@ -376,19 +376,15 @@ Public Class Funciones
     ''' default, means no limit, and the limit counts characters of the escaped output.
     ''' </summary>
     Public Shared Function StrCaracEspeciales(ByVal Str As String, Optional ByVal Largo As Integer = 0) As String
-        Dim IF1 As Integer
         Dim SCADENA1 As String
         Dim SCADENA2 As String
         Dim INT_LARGO_CADENA As Integer = 5
         Dim ARREGLO1() As String
         Dim ISect1 As Integer
         Dim ISect2 As Integer
-        Dim Int_Tam As Integer
-        Dim Enc As Boolean
         Dim ICorte1 As Integer
         Dim ICont As Integer
         Dim ICorte As Integer
-        Dim Str2 As String
         Dim StrCad As String
         Dim ICont1 As Integer
 
@@ -506,11 +502,6 @@ Public Class Funciones
                     Str = Str & Left(ARREGLO1(ITam), ICorte1 - INT_LARGO_CADENA)
                     ITam = UBound(ARREGLO1)
                 Else
-                    If Right(ARREGLO1(ITam), INT_LARGO_CADENA) = "&amp;" Then
-                        StrCad = Left(ARREGLO1(ITam), ARREGLO1(ITam).Length - INT_LARGO_CADENA)
-                    Else
-                        StrCad = ARREGLO1(ITam)
-                    End If
                     ' The piece is cut to the room left. After &amp; is turned back into &, if the
                     ' last '&' of the cut comes after its last ';', the cut text is kept up to that
                     ' '&' and escaped again, so no escape is split.
@@ -635,7 +626,6 @@ Public Class Funciones
 
         Dim ITam As Integer
         Dim ICont As Integer = 0        
-        Dim Str1 As String
 
         ' Without a loaded table the input is returned untouched, not even unescaped.
         If IsNothing(_ARRECaractEspeciales) Then
@@ -1288,7 +1278,6 @@ Public Class Funciones
     ''' </summary>
     Public Shared Sub GrabarLogFE(ByVal UsuarioBD As String, ByVal conexion As String, ByVal empresa As String, ByVal Usuario As String, ByVal Aplicacion As String, ByVal campo As String, ByVal texto As String, ByVal fecha As DateTime)
         Dim ors As SqlClient.SqlDataReader
-        Dim SQL As New Text.StringBuilder
         Dim OSQL0 As New SQL
         Dim sSql As String
 
@@ -1301,9 +1290,8 @@ Public Class Funciones
             sSql += " values (@empresa,@usuario,@aplicacion,@campo, @texto, @fechamodif )"
             sSql = Replace(sSql, "$usuariobd$", CitarIdentificador(UsuarioBD))
 
-            SQL.Append(sSql)
 
-            OSQL0.tSql = SQL.ToString
+            OSQL0.tSql = sSql
             OSQL0.AddParameter("@Empresa", empresa)
             OSQL0.AddParameter("@usuario", Usuario)
             OSQL0.AddParameter("@aplicacion", Aplicacion)
@@ -1331,23 +1319,16 @@ Public Class Funciones
     ''' none.
     ''' </summary>
     Public Shared Function ValidarFoliosCompraSAP(ByVal strconexion As String, ByVal _Empresa As String, ByVal _BDSAPB1 As String, ByVal _TTipoOperacion As String, ByVal _TTipoLibro As String, ByVal _DPeriodoTributarioIni As String, ByVal _DPeriodoTributarioFin As String, ByVal BSelecGrilla As Boolean, ByVal ArrSelecGrilla As String(,)) As String
-        Dim SQL As New Text.StringBuilder
         Dim ors As SqlClient.SqlDataReader
         Dim OSQL As New SQL
         Dim sSql As String = ""
         Dim i As Integer
-        Dim BSelec As Boolean = False
-        Dim strid As String
-        Dim strserie As String
-        Dim stridanulacion As String
 
         Dim Sal As String
         Dim xTipodocto As String
         Dim xCorrelativo As String
         Dim xCtacte As String
-        Dim xSerie As String
 
-        SQL.Remove(0, SQL.Length)
         OSQL.Open(strconexion)
         OSQL.ClearParameter()
         _DPeriodoTributarioIni = Replace(_DPeriodoTributarioIni, "-", "")
@@ -1444,21 +1425,10 @@ Public Class Funciones
     ''' returns Nothing.
     ''' </summary>
     Public Shared Function ActualizaDoctosSAP(ByVal strconexion As String, ByVal _Empresa As String, ByVal _BDSAPB1 As String, ByVal _TTipoOperacion As String, ByVal _TTipoLibro As String, ByVal _DPeriodoTributarioIni As String, ByVal _DPeriodoTributarioFin As String, ByVal BSelecGrilla As Boolean, ByVal ArrSelecGrilla As String(,)) As Object
-        Dim SQL As New Text.StringBuilder
         Dim ors As SqlClient.SqlDataReader
         Dim OSQL As New SQL
         Dim sSql As String = ""
         Dim i As Integer
-        Dim BSelec As Boolean = False
-        Dim strid As String
-        Dim strserie As String
-        Dim stridanulacion As String
-        Dim anulado As String
-        Dim tabla_detalle As String
-        Dim tabla_encabezado As String
-        Dim Flex_Dte As String
-        Dim tiene_documento As String
-        SQL.Remove(0, SQL.Length)
         OSQL.Open(strconexion)
         OSQL.ClearParameter()
         ' Periods are compared without dashes: "AAAA-MM" becomes "AAAAMM" before it is bound
@@ -1542,8 +1512,6 @@ Public Class Funciones
         Dim xtabla_imp As String
         Dim BCiclo As Boolean = False
 
-        Dim Flex_Movime As String
-        Dim nosevalor As String
         Do While ors.Read()
             xTipodocto = ""
             xdocSubtype = ""
@@ -1553,7 +1521,6 @@ Public Class Funciones
             ' reset after it.
             Do While BCiclo = False
                 i = 20
-                SQL.Remove(0, SQL.Length)
                 OSQL.ClearParameter()
                 xTipodocto = ors("Tipodocto")
                 xdocSubtype = ors("docsubtype")
@@ -1677,21 +1644,10 @@ Public Class Funciones
     ''' with 033, 034, 056 or 061.
     ''' </summary>
     Public Shared Function ActualizaDoctosSAPTODO(ByVal strconexion As String, ByVal _Empresa As String, ByVal _BDSAPB1 As String, ByVal _TTipoOperacion As String, ByVal _TTipoLibro As String, ByVal _DPeriodoTributarioIni As String, ByVal _DPeriodoTributarioFin As String, ByVal BSelecGrilla As Boolean, ByVal ArrSelecGrilla As String(,)) As Object
-        Dim SQL As New Text.StringBuilder
         Dim ors As SqlClient.SqlDataReader
         Dim OSQL As New SQL
         Dim sSql As String = ""
         Dim i As Integer
-        Dim BSelec As Boolean = False
-        Dim strid As String
-        Dim strserie As String
-        Dim stridanulacion As String
-        Dim anulado As String
-        Dim tabla_detalle As String
-        Dim tabla_encabezado As String
-        Dim Flex_Dte As String
-        Dim tiene_documento As String
-        SQL.Remove(0, SQL.Length)
         OSQL.Open(strconexion)
         OSQL.ClearParameter()
         _DPeriodoTributarioIni = Replace(_DPeriodoTributarioIni, "-", "")
@@ -1763,15 +1719,12 @@ Public Class Funciones
         Dim xtabla_imp As String
         Dim BCiclo As Boolean = False
 
-        Dim Flex_Movime As String
-        Dim nosevalor As String
         Do While ors.Read()
             xTipodocto = ""
             xdocSubtype = ""
             xtabla_enc = ""
             xAnulado = ""
 
-            SQL.Remove(0, SQL.Length)
             OSQL.ClearParameter()
             xTipodocto = ors("Tipodocto")
             xdocSubtype = ors("docsubtype")
@@ -1954,28 +1907,21 @@ Public Class Funciones
         Dim ors As SqlClient.SqlDataReader
         Dim ors2 As SqlClient.SqlDataReader
         Dim ors3 As SqlClient.SqlDataReader
-        Dim ors4 As SqlClient.SqlDataReader
 
         Dim sSql As String
         Dim i As Integer
-        Dim ClaseFolio As String
-        Dim ActEncabe As String
-        Dim ActImpu As String
         Dim flag_encabezado As Boolean
         Dim MntTot As String
         Dim Desc As String
         Dim MontoDesc As String
         Dim MontoMV As String
         Dim MontoNeto As String
-        Dim staCode As String
 
         OSQL.Open(strconexion)
         Dim Codigo_SII() As String
         Dim CodRelIVADTE() As String
         Dim Monto_MV() As String
-        Dim campoimpto() As String
         Dim TaxPor() As String
-        Dim SumAfect() As String
         Dim SumIVA() As String
         Dim SumTot() As String
         Dim campo() As String
@@ -1983,8 +1929,6 @@ Public Class Funciones
         Dim CampoCodigo() As String
         Dim CampoIVADTE() As String
         Dim campoActualiz As String
-        Dim tabla3() As String
-        Dim tabla4() As String
 
         ' Detail lines are summed per TaxCode, currency and vatPrcnt, so one row comes back per
         ' tax group, not one per line.
@@ -2105,7 +2049,6 @@ Public Class Funciones
             i = i + 1
         Loop
 
-        Dim staCode_arrayC(20, 1) As String
         sSql = "select  E.DocTotal,E.DiscPrcnt,E.DiscSum,E.vatsum,I.staCode,I.taxRate,I.taxsum,I.basesum  from $tabla_impto$ I,$tabla_enc$ E where E.Docnum=@docnum and I.Docentry=E.DocEntry and E.DocSubType=@docSubtype"
 
         Select Case tabla_enc
