@@ -1505,7 +1505,6 @@ Public Class Funciones
         Dim xCorrelativo As Integer
         Dim xNumero As Integer
         Dim xdocSubtype As String
-        Dim xAnulado As String
         Dim xFlex_Dte As String
         Dim xtabla_enc As String
         Dim xtabla_det As String
@@ -1516,7 +1515,7 @@ Public Class Funciones
             xTipodocto = ""
             xdocSubtype = ""
             xtabla_enc = ""
-            xAnulado = ""
+            xFlex_Dte = ""
             ' This inner loop runs exactly once per row, because BCiclo is set True at its end and
             ' reset after it.
             Do While BCiclo = False
@@ -1529,42 +1528,42 @@ Public Class Funciones
 
                 'VENTAS
                 Select Case xTipodocto
-                    ' xAnulado is "Y" for the electronic types and "N" for the others. It is
-                    ' passed on as Flex_Dte and matched against coalesce(U_Flex_Dte,'N'). A type
-                    ' not listed leaves xtabla_enc empty.
+                    ' xFlex_Dte is "Y" for the electronic types and "N" for the others. It is
+                    ' matched against coalesce(U_Flex_Dte,'N'). A type not listed leaves
+                    ' xtabla_enc empty.
                     Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA"
-                        xAnulado = "Y"
+                        xFlex_Dte = "Y"
                         xtabla_enc = "OINV"
                     Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
-                        xAnulado = "N"
+                        xFlex_Dte = "N"
                         xtabla_enc = "OINV"
                     Case "N.C. ELECTRONICA DE VENTA"
-                        xAnulado = "Y"
+                        xFlex_Dte = "Y"
                         xtabla_enc = "ORIN"
                     Case "N.C. DE VENTA"
-                        xAnulado = "N"
+                        xFlex_Dte = "N"
                         xtabla_enc = "ORIN"
 
                         'COMPRAS
                     Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA"
-                        xAnulado = "Y"
+                        xFlex_Dte = "Y"
                         xtabla_enc = "OPCH"
                     Case "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA DE COMPRA"
-                        xAnulado = "N"
+                        xFlex_Dte = "N"
                         xtabla_enc = "OPCH"
                     Case "N.C. ELECTRONICA DE COMPRA"
-                        xAnulado = "Y"
+                        xFlex_Dte = "Y"
                         xtabla_enc = "ORPC"
                     Case "N.C. DE COMPRA"
-                        xAnulado = "N"
+                        xFlex_Dte = "N"
                         xtabla_enc = "ORPC"
 
                         'GUIA DE DESPACHO
                     Case "GUIA DE DESPACHO ELECTRONICA DE VENTA"
-                        xAnulado = "Y"
+                        xFlex_Dte = "Y"
                         xtabla_enc = "ODLN"
                     Case "GUIA DE DESPACHO DE VENTA"
-                        xAnulado = "N"
+                        xFlex_Dte = "N"
                         xtabla_enc = "ODLN"
                 End Select
 
@@ -1577,7 +1576,7 @@ Public Class Funciones
                     ' was found, and BCiclo tells the two cases apart.
                     If ors(campo) <> "0" Then
                         ' para generar dcto padre/hijo. actualiza doctos hijos
-                        Call UpdateDoctoSAP_1(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xAnulado, xtabla_enc, _BDSAPB1, _TTipoOperacion)
+                        Call UpdateDoctoSAP_1(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xFlex_Dte, xtabla_enc, _BDSAPB1, _TTipoOperacion)
                         BCiclo = True
                         i = 21
                     End If
@@ -1621,7 +1620,7 @@ Public Class Funciones
                             xtabla_imp = "DLN4"
                     End Select
                     ' xCorrelativo is the value the header rows are matched on as docnum.
-                    Call UpdateDoctoSAP_2(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xAnulado, xtabla_enc, _BDSAPB1, xtabla_det, xtabla_imp, _Empresa, _TTipoOperacion)
+                    Call UpdateDoctoSAP_2(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xFlex_Dte, xtabla_enc, _BDSAPB1, xtabla_det, xtabla_imp, _Empresa, _TTipoOperacion)
                 End If
                 BCiclo = True
             Loop
@@ -1712,7 +1711,6 @@ Public Class Funciones
         Dim xCorrelativo As Integer
         Dim xNumero As Integer
         Dim xdocSubtype As String
-        Dim xAnulado As String
         Dim xFlex_Dte As String
         Dim xtabla_enc As String
         Dim xtabla_det As String
@@ -1723,7 +1721,7 @@ Public Class Funciones
             xTipodocto = ""
             xdocSubtype = ""
             xtabla_enc = ""
-            xAnulado = ""
+            xFlex_Dte = ""
 
             OSQL.ClearParameter()
             xTipodocto = ors("Tipodocto")
@@ -1734,38 +1732,38 @@ Public Class Funciones
             'VENTAS
             Select Case xTipodocto
                 Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA"
-                    xAnulado = "Y"
+                    xFlex_Dte = "Y"
                     xtabla_enc = "Oinv"
                 Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
-                    xAnulado = "N"
+                    xFlex_Dte = "N"
                     xtabla_enc = "Oinv"
                 Case "N.C. ELECTRONICA DE VENTA"
-                    xAnulado = "Y"
+                    xFlex_Dte = "Y"
                     xtabla_enc = "ORIN"
                 Case "N.C. DE VENTA"
-                    xAnulado = "N"
+                    xFlex_Dte = "N"
                     xtabla_enc = "ORIN"
 
                     'COMPRAS
                 Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA"
-                    xAnulado = "Y"
+                    xFlex_Dte = "Y"
                     xtabla_enc = "OPCH"
                 Case "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA DE COMPRA"
-                    xAnulado = "N"
+                    xFlex_Dte = "N"
                     xtabla_enc = "OPCH"
                 Case "N.C. ELECTRONICA DE COMPRA"
-                    xAnulado = "Y"
+                    xFlex_Dte = "Y"
                     xtabla_enc = "ORPC"
                 Case "N.C. DE COMPRA"
-                    xAnulado = "N"
+                    xFlex_Dte = "N"
                     xtabla_enc = "ORPC"
 
                     'GUIA DE DESPACHO
                 Case "GUIA DE DESPACHO ELECTRONICA DE VENTA"
-                    xAnulado = "Y"
+                    xFlex_Dte = "Y"
                     xtabla_enc = "ODLN"
                 Case "GUIA DE DESPACHO DE VENTA"
-                    xAnulado = "N"
+                    xFlex_Dte = "N"
                     xtabla_enc = "ODLN"
             End Select
 
@@ -1777,7 +1775,7 @@ Public Class Funciones
                     ' The flag and all twenty U_FLEX_ENCV fields are cleared first, so a field the
                     ' recalculation below does not write ends up 0 instead of keeping its old
                     ' value.
-                    Call UpdateDoctoSAP_1TODO(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xAnulado, xtabla_enc, _BDSAPB1, _TTipoOperacion)
+                    Call UpdateDoctoSAP_1TODO(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xFlex_Dte, xtabla_enc, _BDSAPB1, _TTipoOperacion)
                     i = 21
                 End If
             Next
@@ -1821,7 +1819,7 @@ Public Class Funciones
             End Select
             ' Unlike ActualizaDoctosSAP, the recalculation runs for every row, including rows just
             ' cleared.
-            Call UpdateDoctoSAP_2(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xAnulado, xtabla_enc, _BDSAPB1, xtabla_det, xtabla_imp, _Empresa, _TTipoOperacion)
+            Call UpdateDoctoSAP_2(strconexion, xTipodocto, xdocSubtype, xCorrelativo, xFlex_Dte, xtabla_enc, _BDSAPB1, xtabla_det, xtabla_imp, _Empresa, _TTipoOperacion)
         Loop
 
         ors.Close()
