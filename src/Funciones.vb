@@ -1913,14 +1913,14 @@ Public Class Funciones
         Dim Desc As String
         Dim MontoDesc As String
         Dim MontoMV As String
-        Dim MontoNeto As String
+        Dim MontoIVA As String
 
         OSQL.Open(strconexion)
         Dim Codigo_SII() As String
         Dim CodRelIVADTE() As String
         Dim Monto_MV() As String
         Dim TaxPor() As String
-        Dim SumIVA() As String
+        Dim SumGTotal() As String
         Dim SumTot() As String
         Dim campo() As String
         Dim tabla2() As String
@@ -1964,7 +1964,7 @@ Public Class Funciones
         ReDim Preserve Monto_MV(20)
         ReDim Preserve Codigo_SII(20)
         ReDim Preserve CodRelIVADTE(20)
-        ReDim Preserve SumIVA(20)
+        ReDim Preserve SumGTotal(20)
 
 
         ' Slot i holds tax group i in read order: TaxCode, VatSum, vatPrcnt and GTotal.
@@ -1974,7 +1974,7 @@ Public Class Funciones
             Codigo_SII(i) = ors("TaxCode")
             Monto_MV(i) = ors("VatSum")
             CodRelIVADTE(i) = ors("vatPrcnt")
-            SumIVA(i) = ors("GTotal")
+            SumGTotal(i) = ors("GTotal")
             i = i + 1
         Loop
         ors.Close()
@@ -2017,7 +2017,7 @@ Public Class Funciones
 
         Dim j As Integer
         i = 1
-        Dim x As Integer
+        Dim MontoExento As Integer
         Do While i <= 20
             j = 1
             Do While j <= 20
@@ -2027,12 +2027,12 @@ Public Class Funciones
                 If Codigo_SII(i) = CampoIVADTE(j) And CampoIVADTE(j) <> "" Then
                     If CampoCodigo(j) = "MONTO EXENTO" Then
                         TaxPor(j) = 0
-                        ' x keeps the GTotal of the last exempt group matched and stays 0 when
-                        ' there is none. Assigning to an Integer rounds half to even, so 1234.5
-                        ' becomes 1234. x is read again when MONTO AFECTO and MONTO EXENTO are
-                        ' derived.
-                        x = SumIVA(i)
-                        SumTot(j) = x
+                        ' MontoExento keeps the GTotal of the last exempt group matched and stays 0
+                        ' when there is none. Assigning to an Integer rounds half to even, so 1234.5
+                        ' becomes 1234. MontoExento is read again when MONTO AFECTO and MONTO
+                        ' EXENTO are derived.
+                        MontoExento = SumGTotal(i)
+                        SumTot(j) = MontoExento
                         j = 21 ' salirse del loop
                     ElseIf CampoCodigo(j) = "MONTO IVA" Or (CampoCodigo(j) = "IVA RECUPERABLE") Then
                         j = 21 ' salirse del loop
@@ -2074,7 +2074,7 @@ Public Class Funciones
         flag_encabezado = False
         i = 1
 
-        ' SumTot is zeroed here, so only x and TaxPor carry over from the detail pass.
+        ' SumTot is zeroed here, so only MontoExento and TaxPor carry over from the detail pass.
         Do While i <= UBound(SumTot, 1)
             SumTot(i) = 0
             i = i + 1
@@ -2090,7 +2090,7 @@ Public Class Funciones
                 Desc = ors2("DiscPrcnt")
                 MontoDesc = ors2("DiscSum")
                 MontoMV = ors2("baseSum")
-                MontoNeto = ors2("vatSum")
+                MontoIVA = ors2("vatSum")
                 flag_encabezado = True
             End If
 
@@ -2107,18 +2107,19 @@ Public Class Funciones
 
         Loop
 
-        ' Worked example for MONTO AFECTO: DocTotal 1390, vatSum 190, x 200 and DiscPrcnt 0 give
-        ' 1390 - 190 - 200 = 1000. The same document with DiscPrcnt 10 gives 1390 - 190 - 20 =
-        ' 1180. With x 0 the second formula applies and subtracts nothing, so 1190 - 190 = 1000.
+        ' Worked example for MONTO AFECTO: DocTotal 1390, vatSum 190, MontoExento 200 and DiscPrcnt
+        ' 0 give 1390 - 190 - 200 = 1000. The same document with DiscPrcnt 10 gives 1390 - 190 - 20
+        ' = 1180. With MontoExento 0 the second formula applies and subtracts nothing, so 1190 -
+        ' 190 = 1000.
         For i = 1 To UBound(tabla2)
             Select Case CampoCodigo(i)
                 Case "MONTO NETO"
                     SumTot(i) = MntTot
                 Case "MONTO AFECTO"
-                    If Desc = 0 And x <> 0 Then
-                        SumTot(i) = MntTot - MontoNeto - x
+                    If Desc = 0 And MontoExento <> 0 Then
+                        SumTot(i) = MntTot - MontoIVA - MontoExento
                     Else
-                        SumTot(i) = MntTot - MontoNeto - (x * (Desc / 100))
+                        SumTot(i) = MntTot - MontoIVA - (MontoExento * (Desc / 100))
                     End If
                 Case "DESCUENTO"
                     SumTot(i) = MontoDesc
@@ -2126,12 +2127,12 @@ Public Class Funciones
                 Case "RECARGO"
                     SumTot(i) = 0
                 Case "MONTO EXENTO"
-                    ' MONTO EXENTO is x when there is no discount. With a discount it becomes x
-                    ' times the discount rate, so x 200 at 10 percent gives 20.
-                    If Desc = 0 And x <> 0 Then
-                        SumTot(i) = x
+                    ' MONTO EXENTO is MontoExento when there is no discount. With a discount it
+                    ' becomes MontoExento times the discount rate, so 200 at 10 percent gives 20.
+                    If Desc = 0 And MontoExento <> 0 Then
+                        SumTot(i) = MontoExento
                     Else
-                        SumTot(i) = x * (Desc / 100)
+                        SumTot(i) = MontoExento * (Desc / 100)
                     End If
 
             End Select
