@@ -399,7 +399,7 @@ Public Class Funciones
         ' marker in place of the '&'. For example, "A&B&C" becomes "A&amp;", "B&amp;" and "C".
         ' Text without '&' is one piece.
         ICorte = 0
-        SCADENA1 = Str.ToString()
+        SCADENA1 = Str
         ICorte = SCADENA1.IndexOf("&")
         ICont = 0
         If ICorte = -1 Then
@@ -439,7 +439,7 @@ Public Class Funciones
                     BAmp = True
                     SCADENA2 = Left(ARREGLO1(ITam), ARREGLO1(ITam).Length - INT_LARGO_CADENA)
                 Else
-                    SCADENA2 = Left(ARREGLO1(ITam), ARREGLO1(ITam).Length)
+                    SCADENA2 = ARREGLO1(ITam)
                 End If
 
 
@@ -448,7 +448,7 @@ Public Class Funciones
                 ' numeric makes CInt throw, and nothing here catches it.
                 If SCADENA2.IndexOf(Chr(CInt(Mid(_ARRECaractEspeciales(0, ICont), 2)))) <> -1 Then
 
-                    SCADENA2 = SCADENA2.Replace(Mid(Chr(CInt(Mid(_ARRECaractEspeciales(0, ICont), 2))), 1), Trim(_ARRECaractEspeciales(1, ICont)))
+                    SCADENA2 = SCADENA2.Replace(Chr(CInt(Mid(_ARRECaractEspeciales(0, ICont), 2))), Trim(_ARRECaractEspeciales(1, ICont)))
 
                     If BAmp = True Then
                         ARREGLO1(ITam) = SCADENA2 & "&amp;"
@@ -469,7 +469,7 @@ Public Class Funciones
                 ARREGLO1(ITam) = Replace(Left(ARREGLO1(ITam), ARREGLO1(ITam).Length - INT_LARGO_CADENA), "&", "&amp;") & "&amp;"
                 Str = Str & ARREGLO1(ITam)
             Else
-                ARREGLO1(ITam) = Replace(Left(ARREGLO1(ITam), ARREGLO1(ITam).Length), "&", "&amp;")
+                ARREGLO1(ITam) = Replace(ARREGLO1(ITam), "&", "&amp;")
                 Str = Str & ARREGLO1(ITam)
             End If
         Next
@@ -650,7 +650,7 @@ Public Class Funciones
                     ' "&lt;" and "&gt;" stay as they are, so '<' and '>' never come back raw into
                     ' the XML text.
                     If Trim(_ARRECaractEspeciales(1, ITam)) <> "&lt;" And Trim(_ARRECaractEspeciales(1, ITam)) <> "&gt;" Then
-                        Str = Str.Replace(Trim(_ARRECaractEspeciales(1, ITam)), Mid(Chr(CInt(Mid(_ARRECaractEspeciales(0, ITam), 2))), 1))
+                        Str = Str.Replace(Trim(_ARRECaractEspeciales(1, ITam)), Chr(CInt(Mid(_ARRECaractEspeciales(0, ITam), 2))))
 
                     Else
                         BCiclo = False
@@ -1846,7 +1846,7 @@ Public Class Funciones
 
         OSQL.ClearParameter()
         OSQL.Open(strconexion)
-        OSQL.tSql = sSql.ToString
+        OSQL.tSql = sSql
         OSQL.AddParameter("@docSubtype", docSubtype)
         OSQL.AddParameter("@docnum", docnum)
         OSQL.AddParameter("@U_Flex_Dte", Flex_Dte)
@@ -1878,7 +1878,7 @@ Public Class Funciones
 
         OSQL.ClearParameter()
         OSQL.Open(strconexion)
-        OSQL.tSql = sSql.ToString
+        OSQL.tSql = sSql
         OSQL.AddParameter("@docSubtype", docSubtype)
         OSQL.AddParameter("@docnum", docnum)
         OSQL.AddParameter("@U_Flex_Dte", Flex_Dte)
