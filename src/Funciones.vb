@@ -1102,8 +1102,6 @@ Public Class Funciones
 
             Next
 
-            nNodosHijos = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/OtraMoneda")
-
             For i = 0 To UBound(arrNodoOtraMoneda)                
                 nNodeAux = Objhermano.SelectSingleNode("OtraMoneda/" & Trim(arrNodoOtraMoneda(i)))
                                 
@@ -1115,8 +1113,6 @@ Public Class Funciones
                 End If
 
             Next
-
-            nNodosHijos = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/OtraMoneda/ImpRetOtrMnda")
 
             For i = 0 To UBound(arrNodoImpRetOtrMnda)                
                 nNodeAux = Objhermano.SelectSingleNode("OtraMoneda/ImpRetOtrMnda/" & Trim(arrNodoImpRetOtrMnda(i)))
@@ -1143,12 +1139,9 @@ Public Class Funciones
                     If IsNothing(nNodeAux) Then
                         newXmlNodo1.LoadXml("<" & Trim(arrNodoDetalle(i)) & "></" & Trim(arrNodoDetalle(i)) & ">")
                         nNodeAgre = newXmlNodo1.SelectSingleNode(Trim(arrNodoDetalle(i)))
-                        nNodeAux = uNodo.SelectSingleNode("Detalle")
                         uNodo.AppendChild(xmlFinal.ImportNode(nNodeAgre, True))
                     End If
                 Next
-
-                nNodosHijos1 = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/Detalle/CdgItem")
 
                 For i = 0 To UBound(arrNodoCdgItem)                    
                     nNodeAux = uNodo.SelectSingleNode("CdgItem/" & Trim(arrNodoCdgItem(i)))
@@ -1163,8 +1156,6 @@ Public Class Funciones
                 Next
 
 
-                nNodosHijos1 = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/Detalle/Subcantidad")
-
                 For i = 0 To UBound(arrNodoSubCantidad)
                     nNodeAux = uNodo.SelectSingleNode("Subcantidad/" & Trim(arrNodoSubCantidad(i)))
                                         
@@ -1178,8 +1169,6 @@ Public Class Funciones
                 Next
 
 
-                nNodosHijos1 = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/Detalle/OtrMnda")
-
                 For i = 0 To UBound(arrNodoOtrMnda)
                     nNodeAux = uNodo.SelectSingleNode("OtrMnda/" & Trim(arrNodoOtrMnda(i)))
                                         
@@ -1192,8 +1181,6 @@ Public Class Funciones
 
                 Next
 
-                nNodosHijos1 = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/Detalle/SubDscto")
-
                 For i = 0 To UBound(arrNodoSubDscto)                    
                     nNodeAux = uNodo.SelectSingleNode("SubDscto/" & Trim(arrNodoSubDscto(i)))
                                         
@@ -1205,8 +1192,6 @@ Public Class Funciones
                     End If
 
                 Next
-
-                nNodosHijos1 = xmlNodoX.SelectNodes("" & IIf(BExportacion, "Exportaciones", "Documento") & "/Detalle/SubRecargo")
 
                 For i = 0 To UBound(arrNodoSubRecargo)                    
                     nNodeAux = uNodo.SelectSingleNode("SubRecargo/" & Trim(arrNodoSubRecargo(i)))
@@ -1236,7 +1221,6 @@ Public Class Funciones
                     If IsNothing(nNodeAux) Then
                         newXmlNodo1.LoadXml("<" & Trim(arrNodoDscRcgGlobal(i)) & "></" & Trim(arrNodoDscRcgGlobal(i)) & ">")
                         nNodeAgre = newXmlNodo1.SelectSingleNode(Trim(arrNodoDscRcgGlobal(i)))
-                        nNodeAux = uNodo1.SelectSingleNode("DscRcgGlobal")
                         uNodo1.AppendChild(xmlFinal.ImportNode(nNodeAgre, True))
                     End If
 
@@ -1255,7 +1239,6 @@ Public Class Funciones
                     If IsNothing(nNodeAux) Then
                         newXmlNodo1.LoadXml("<" & Trim(arrNodoReferencia(i)) & "></" & Trim(arrNodoReferencia(i)) & ">")
                         nNodeAgre = newXmlNodo1.SelectSingleNode(Trim(arrNodoReferencia(i)))
-                        nNodeAux = uNodo2.SelectSingleNode("Referencia")
                         uNodo2.AppendChild(xmlFinal.ImportNode(nNodeAgre, True))
                     End If
 
